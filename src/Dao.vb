@@ -33,7 +33,7 @@ Public Class Dao
 
     Public Shared Function GetConnectionString(ByVal StrDB As String) As String
 
-        Dim connectStr As String = "Provider=SQLOLEDB.1;Persist Security Info=False;User ID=sa;pwd=YOUR_PASSWORD;Initial Catalog=SolmeLin_Site;Data Source=203.0.113.10"
+        Dim connectStr As String = "Provider=SQLOLEDB.1;Persist Security Info=False;User ID=sa;pwd=" & My.Settings.Password & ";Initial Catalog=SolmeLin_Site;Data Source=" & My.Settings.ServerAddress
         Return connectStr
     End Function
 

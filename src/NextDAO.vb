@@ -54,7 +54,7 @@ Public Class NextDAO
 
     ' Get the sql connection string
     Public Shared Function GetConnectionString(ByVal StrDB As String) As String
-        Dim strCon As String = "Provider=SQLOLEDB.1;Persist Security Info=False;User ID=sa;pwd=<password>;Initial Catalog=" & StrDB.ToString & ";Data Source=203.0.113.10"
+        Dim strCon As String = "Provider=SQLOLEDB.1;Persist Security Info=False;User ID=sa;pwd=" & My.Settings.Password & ";Initial Catalog=" & StrDB.ToString & ";Data Source=" & My.Settings.ServerAddress
         Return strCon
     End Function
 
@@ -216,8 +216,8 @@ Public Class NextDAO
             SqlCmd.Connection = Connection
             SqlCmd.Transaction = OleDbTran
 
-            For Each sql In strSqls
-                SqlCmd.CommandText = sql
+            For Each str As String In strSqls
+                SqlCmd.CommandText = str
                 SqlCmd.ExecuteNonQuery()
             Next
 
