@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The public fields hold state that several routines share. GetSolmeLinBill reads and writes
-''' RTotal1, RadvDue, Advance and DblPayable, and its fine choice depends on StrSender.
+''' RTotal1, RadvDue, Advance and DblPayable, and its fine choice depends on SMSSender.
 ''' </summary>
 Module SubFunctions
     Public StrDatabaseType As String
@@ -136,7 +136,7 @@ Module SubFunctions
             If SNo > 0 Then
                 ' The fine routine is picked by the sender text. The two routines apply the
                 ' advance differently.
-                If InStr(StrSender, "Eltedor") > 0 Then
+                If InStr(SMSSender, "Eltedor") > 0 Then
                     OpFine = FineEltedor(LngCID, Advance, True, SNo, RadDate)
                 Else
                     OpFine = FineFD(LngCID, Advance, True, SNo, RadDate)
@@ -165,7 +165,7 @@ Module SubFunctions
                 TDate = DR2!tDate
 
                 TotBill = TotBill + DR2!Total
-                If InStr(StrSender, "Eltedor") > 0 Then
+                If InStr(SMSSender, "Eltedor") > 0 Then
                     find2 = FineEltedor(LngCID, Advance, False, DR2!SN.ToString, RadDate)
                 Else
                     find2 = FineFD(LngCID, Advance, False, DR2!SN.ToString, RadDate)
@@ -242,7 +242,7 @@ Module SubFunctions
                     ' year/month/day text. For the opening balance, the later of tdate and OpFrom
                     ' is used.
                     If DR!tDate > DR!OpFrom.ToString Then
-                        LastBillDate = DR!tdate.Value
+                        LastBillDate = DR!tdate.ToString
                     ElseIf DR!OpFrom.ToString = "" Then
                         LastBillDate = DR!tDate.ToString
                     Else
@@ -428,7 +428,7 @@ Module SubFunctions
                         ' The stored dates use "÷" as the separator. Both sides are switched to
                         ' "/" so the string comparison and the day count below see the same
                         ' format.
-                        LastBillDate = Replace(DR!tdate.Value, "÷", "/")
+                        LastBillDate = Replace(DR!tdate.ToString, "÷", "/")
                     Else
                         LastBillDate = Replace(DR!OpFrom.ToString, "÷", "/")
                     End If
