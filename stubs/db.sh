@@ -7,10 +7,14 @@ cd "$(dirname "$0")/.."
 PW=$(sed -n '/name="Password"/{n;s:.*<value>\(.*\)</value>.*:\1:p}' src/App.config)
 printf '[mysqld]\nlower_case_table_names=1\ncharacter-set-server=utf8mb4\ncollation-server=utf8mb4_general_ci\nbind-address=127.0.0.1\n' \
   > /etc/mysql/mariadb.conf.d/99-evderio.cnf
-if ! mariadb-admin ping --silent 2>/dev/null; then
+# A server started before this configuration (by the package's install, say) is started again.
+if mariadb-admin ping --silent >/dev/null 2>&1 && [ "$(mariadb -N -e 'SELECT @@lower_case_table_names')" != 1 ]; then
+  mariadb-admin shutdown
+fi
+if ! mariadb-admin ping --silent >/dev/null 2>&1; then
   mkdir -p /run/mysqld && chown mysql:mysql /run/mysqld
   (mysqld_safe >/dev/null 2>&1 &)
-  for _ in $(seq 60); do mariadb-admin ping --silent 2>/dev/null && break; sleep 1; done
+  for _ in $(seq 60); do mariadb-admin ping --silent >/dev/null 2>&1 && break; sleep 1; done
 fi
 mariadb <<SQL
 CREATE DATABASE IF NOT EXISTS SolmeLin_Site CHARACTER SET utf8mb4;
