@@ -86,8 +86,9 @@ Module SubFunctions
             ' This sentinel tells the fine routines to use today's date in the local calendar.
             RadDate = "0000÷00÷00"
             ' RTotal1 is the running sum of balances that FineEltedor compares with the advance.
-            ' It must be zeroed per customer, or totals from an earlier call carry over.
+            ' It and the payable total must be zeroed per customer, or totals from an earlier call carry over.
             RTotal1 = 0
+            DblPayable = 0
             Dim Dao1 As New Dao
             Advance = 0
             Dim cstatus As String
@@ -305,7 +306,7 @@ Module SubFunctions
             StrSql = "Select Adis,DOA from tblFineRate Where Status='LF'"
             Dim DT12 As DataTable = Dao1.ExecuteDataTable(StrSql)
             For Each RW2 As DataRow In DT12.Rows
-                DOA = RW2!DOA.ToString
+                DOA = If(IsDBNull(RW2!DOA), False, RW2!DOA)
                 AdvPer = RW2!Adis.ToString
 
             Next
@@ -358,7 +359,7 @@ Module SubFunctions
                 If Val(DblAdv) = 0 Then
                     stAdv = 0
                 Else
-                    stAdv = RAdv
+                    stAdv = Val(DblAdv) - (RTotal1 - CurrBal)
                     RAdv = 0
                 End If
             End If

@@ -39,7 +39,10 @@ Public Class BillReplyTests
     <Fact>
     Public Sub FineFD_AdvanceCoversAllPartOrNoneOfABill()
         Customer("(0,30,2),(30,60,5),(60,120,10)")
-        Run("INSERT INTO Advance(Cuid,Credit) VALUES (1,500)", Bill(2, "2083÷06÷01", 20, 400), Bill(3, "2083÷07÷20", 10, 300), Bill(4, "2083÷08÷01", 5, 100))
+        Run("INSERT INTO Advance(Cuid,Credit) VALUES (1,500)", Bill(2, "2083÷06÷01", 20, 400), Bill(3, "2083÷07÷20", 10, 300), Bill(4, "2083÷08÷01", 5, 100),
+            "INSERT INTO Billings(SN,CID,tDate,Opening,Status) VALUES (9,2,'2083÷03÷10',700,'Opening')")
+        ' Customer 2's payable total does not carry over into customer 1's.
+        GetSolmeLinBill(2)
         ' 400 all in advance: -2% of 400; 300 with 100 left: -2% of 100 and 2% of 200; 100 with none: 2%.
         Assert.Equal({"2~2083÷06÷01~20~400.00~-8.00~392.00", "3~2083÷07÷20~10~300.00~2.00~302.00", "4~2083÷08÷01~5~100.00~2.00~102.00"}, Lines())
         Assert.Equal(500, Advance)
@@ -80,6 +83,23 @@ Public Class BillReplyTests
         Run("INSERT INTO Advance(Cuid,Credit) VALUES (1,5000)", Bill(2, "2083÷06÷10", 10, 600), Bill(3, "2083÷08÷02", 10, 1000))
         SMSSender = "Eltedor Khanepani"
         Assert.Equal({"2~2083÷06÷10~10~600.00~" & fine2, "3~2083÷08÷02~10~1000.00~" & fine3}, Lines())
+    End Sub
+
+    <Fact>
+    Public Sub FineEltedor_AdvanceCoversPartOfABill_DiscountsThatPartAndFinesTheRest()
+        Customer("(0,30,2),(30,60,5)")
+        Run("INSERT INTO Advance(Cuid,Credit) VALUES (1,1000)", Bill(2, "2083÷06÷10", 10, 600), Bill(3, "2083÷08÷02", 10, 1000))
+        SMSSender = "Eltedor Khanepani"
+        ' 400 of the advance is left for the 1000 bill: -2% of 400 and 2% of 600.
+        Assert.Equal({"2~2083÷06÷10~10~600.00~-12.00~588.00", "3~2083÷08÷02~10~1000.00~4.00~1004.00"}, Lines())
+    End Sub
+
+    <Fact>
+    Public Sub FineEltedor_EmptyDOAReadsAsNoMinimum()
+        Customer("(0,30,2)")
+        Run("UPDATE tblfinerate SET DOA=NULL WHERE Status='LF'", Bill(2, "2083÷08÷01", 5, 1000))
+        SMSSender = "Eltedor Khanepani"
+        Assert.Equal({"2~2083÷08÷01~5~1000.00~20.00~1020.00"}, Lines())
     End Sub
 
     <Fact>
