@@ -101,7 +101,7 @@ Public Class Dao
 
             Dim strNew = FilterQuote(strVal)
             If strNew.ToLower() <> "null" Then
-                strNew = "#" & strNew & "#"
+                strNew = "'" & strNew & "'"
             End If
 
             Return strNew
@@ -260,12 +260,13 @@ Public Class Dao
     End Function
 
     Public Function GetXMLData(ByRef dt As DataTable)
+        If dt Is Nothing Then Return Nothing
         Dim strBuilder As New StringBuilder("<root>")
         For Each dr As DataRow In dt.Rows
             strBuilder.Append("<row ")
 
             For Each col As DataColumn In dt.Columns
-                strBuilder.Append(" " & col.ColumnName & "=""" & Replace(dr(col).ToString(), """", "") & """")
+                strBuilder.Append(" " & col.ColumnName & "=""" & System.Security.SecurityElement.Escape(dr(col).ToString()) & """")
             Next
 
             strBuilder.Append(" />")
@@ -348,7 +349,7 @@ Public Class Dao
         Dim IsFirst As Boolean = True
         For Each f As FieldValue In args
             Dim str As String = f.Value
-            If (str.ToUpper().Equals("NULL")) Then
+            If (str Is Nothing OrElse str.ToUpper().Equals("NULL")) Then
                 Continue For
             End If
 

@@ -24,6 +24,7 @@ Public Class NextDAO
         Try
             Connection = New OleDbConnection(ConString)
             OpenConnection()
+            CloseConnection()
         Catch ex As Exception
             SubFunctions.CriticalMsg = ex.Message
         End Try
@@ -104,7 +105,7 @@ Public Class NextDAO
         If String.IsNullOrEmpty(strVal) Then strVal = ""
         FilterDate = FilterQuote(strVal)
         If FilterDate.ToLower <> "null" Then
-            FilterDate = "#" & FilterDate & "#"
+            FilterDate = "'" & FilterDate & "'"
         End If
     End Function
 
@@ -250,7 +251,7 @@ Public Class NextDAO
         For Each r As DataRow In dt.Rows
             sb.Append("<row ")
             For Each c As DataColumn In dt.Columns
-                sb.Append(" " & c.ColumnName & "=""" & Replace(r(c).ToString, """", "") & """")
+                sb.Append(" " & c.ColumnName & "=""" & System.Security.SecurityElement.Escape(r(c).ToString) & """")
             Next
             sb.Append(" />")
         Next
@@ -315,7 +316,7 @@ Public Class NextDAO
         Dim first As Boolean = True
         For Each a In args
             Dim v As String = a.Value
-            If v.ToUpper.Equals("NULL") Then : Continue For : End If
+            If v Is Nothing OrElse v.ToUpper.Equals("NULL") Then : Continue For : End If
             sbFieldName.Append(IIf(first, "", ",") & "[" & a.Name & "]")
             sbFieldVal.Append(IIf(first, "", ",") & v)
             first = False

@@ -40,6 +40,7 @@ Public Class DataAccessTests
     Public Sub Errors_DaoKeepsTheMessage_NextDAOThrows()
         Clear()
         Assert.Null(New Dao().ExecuteDataTable("SELECT * FROM NoSuchTable"))
+        Assert.Null(New Dao().GetXMLData("SELECT * FROM NoSuchTable"))
         Assert.Contains("nosuchtable", CriticalMsg, StringComparison.OrdinalIgnoreCase)
         Assert.ThrowsAny(Of Exception)(Function() New NextDAO().ExecuteDataTable("SELECT * FROM NoSuchTable"))
         CriticalMsg = ""
@@ -62,10 +63,17 @@ Public Class DataAccessTests
         For Each dao As Object In {New Dao, New NextDAO}
             Assert.Equal("'its x'", dao.FilterString("it's; --x"))
             Assert.Equal("null", dao.FilterString(""))
-            Assert.Equal("#2026/12/15#", dao.FilterDate("2026/12/15"))
+            Assert.Equal("2026/12/15", dao.GetSingleResult("SELECT " & dao.FilterDate("2026/12/15")))
             Assert.Equal("N'राम'", dao.FilterStringUnicode("राम"))
             Assert.Equal("null", dao.FilterStringUnicode(Nothing))
             Assert.Equal("'a,b'", dao.FilterStringKeepComma("a,b;'"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub XmlData_EscapesValues()
+        For Each dao As Object In {New Dao, New NextDAO}
+            Assert.Equal("<root><row  X=""a &amp; &lt;b&gt; &quot;c&quot;"" /></root>", dao.GetXMLData("SELECT 'a & <b> ""c""' AS X"))
         Next
     End Sub
 
