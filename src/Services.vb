@@ -5,7 +5,6 @@ Public Class Services
 
     Private Sub Services_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
-            Dim objDao As Dao = New Dao
             LblDate.Text = "Totday: " & Now() & " [Server connected.]"
             Me.Text = "Sercives: Sample Water Supply"
             TxtDate.Text = Format(Now(), "yyyy/MM/dd")
@@ -79,8 +78,8 @@ Public Class Services
             Next
             If OnlineSMS Then
                 Dim SMS As String = ""
-                Dim strWait As String = "00"
-                Dim strCheck As Integer = 0
+                Dim strMobile As String = "00"
+                Dim CID As Integer = 0
                 Dim dateSent As String = ""
                 Dim strStartDateEnd As String = Format(Now(), "yyyy/MM/dd")
                 ' The date is compared as text. This works because yyyy/MM/dd is fixed-width and
@@ -89,18 +88,18 @@ Public Class Services
                 Dim daOut As Dao = New Dao
                 Dim dtb1 As DataTable = daOut.ExecuteDataTable(strOut)
                 For Each r1 As DataRow In dtb1.Rows
-                    Dim DbText As String = BN.GetADToBS(r1("Date"))
-                    SMS = "DEAR " & UCase(r1("dName")) & vbCrLf & UCase(r1("Msg")) & " " & Format(r1("Paid"), "0.00") & " ON " & Replace(DbText, "÷", "/") & vbCrLf & "THANK YOU!" & vbCrLf & "-" & SMSSender
-                    strWait = r1("Mobile")
-                    strCheck = r1("CID")
+                    Dim strDateBS As String = BN.GetADToBS(r1("Date"))
+                    SMS = "DEAR " & UCase(r1("dName")) & vbCrLf & UCase(r1("Msg")) & " " & Format(r1("Paid"), "0.00") & " ON " & Replace(strDateBS, "÷", "/") & vbCrLf & "THANK YOU!" & vbCrLf & "-" & SMSSender
+                    strMobile = r1("Mobile")
+                    CID = r1("CID")
                     dateSent = Now()
                     ' Messages are queued only while the balance for CustomerID is above 100.
                     ' Otherwise they wait for a later tick.
                     If GetCurrentBalance(CustomerID) > 100 Then
                         ' Only 10-digit numbers starting 98, 97 or 96 are queued. Other rows keep
                         ' Sent=0 and are read again on every tick.
-                        If Len(strWait) = 10 And (Mid(strWait, 1, 2) = "98" Or Mid(strWait, 1, 2) = "97" Or Mid(strWait, 1, 2) = "96") Then
-                            Dim strInsert As String = "INSERT INTO SMS_OUT(Mobile_Number,Sent_Date,Sent_Status,SMS_Message,SMS_To_Send_Date,Customer_ID,RNO)  VALUES('" & Replace(strWait, "'", "''") & "','" & dateSent & "',0,'" & Replace(SMS, "'", "''") & "','" & dateSent & "'," & CustomerID & ",0)"
+                        If Len(strMobile) = 10 And (Mid(strMobile, 1, 2) = "98" Or Mid(strMobile, 1, 2) = "97" Or Mid(strMobile, 1, 2) = "96") Then
+                            Dim strInsert As String = "INSERT INTO SMS_OUT(Mobile_Number,Sent_Date,Sent_Status,SMS_Message,SMS_To_Send_Date,Customer_ID,RNO)  VALUES('" & Replace(strMobile, "'", "''") & "','" & dateSent & "',0,'" & Replace(SMS, "'", "''") & "','" & dateSent & "'," & CustomerID & ",0)"
                             Dim daInsert As NextDAO = New NextDAO
                             Debug.Print(strInsert)
                             daInsert.ExecuteDataset(strInsert)
