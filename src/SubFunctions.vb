@@ -60,9 +60,9 @@ Module SubFunctions
     Public Function GetCustomerDetails(LngCID As Long) As String
         Try
             Dim StrDetails As String = ""
-            Dim DOA1 As New Dao
+            Dim Dao1 As New Dao
             Dim StrSql As String = "Select DName,MtrNo,AID,RDate,HouseNo from CustomerInfo Where sn=" & CStr(LngCID)
-            Dim DTables As DataTable = DOA1.ExecuteDataTable(StrSql)
+            Dim DTables As DataTable = Dao1.ExecuteDataTable(StrSql)
             For Each R1 As DataRow In DTables.Rows
                 ' The area number is built as AID.RDate.HouseNo.
                 StrDetails = "Customer_Name: " & UCase(R1!DName) & vbCrLf & "Meter_Number: " & R1!MtrNo & vbCrLf & "Area_Number: " & R1!AID & "." & R1!RDate & "." & R1!HouseNo
@@ -153,10 +153,10 @@ Module SubFunctions
             End If
 
             Dim LTotBill As Double = 0
-            Dim find1, find2, find4 As Double
+            Dim find1, BillFine, SumFine As Double
             TotBill = 0
             find1 = 0
-            find2 = 0
+            BillFine = 0
             Dim Str3s As String
             Str3s = "select CustomerInfo.Ctype,CustomerInfo.TID,Billings.* from CustomerInfo Inner Join Billings on CustomerInfo.SN=Billings.CID where Billings.Lock=0 and Billings.CID= " & CStr(LngCID) & " and Billings.Status in('Billing') order by Billings.tdate Asc"
             Dim DTable3 As DataTable = Dao1.ExecuteDataTable(Str3s)
@@ -167,24 +167,24 @@ Module SubFunctions
 
                 TotBill = TotBill + DR2!Total
                 If InStr(SMSSender, "Eltedor") > 0 Then
-                    find2 = FineEltedor(LngCID, Advance, False, DR2!SN.ToString, RadDate)
+                    BillFine = FineEltedor(LngCID, Advance, False, DR2!SN.ToString, RadDate)
                 Else
-                    find2 = FineFD(LngCID, Advance, False, DR2!SN.ToString, RadDate)
+                    BillFine = FineFD(LngCID, Advance, False, DR2!SN.ToString, RadDate)
 
                 End If
-                find4 += find2
+                SumFine += BillFine
                 OCN = DR2!SN.ToString
                 If HasBill = False Then
                     ' Subtraction binds tighter than "&", so the third field is the units used,
                     ' CurrNum minus PreNum.
-                    OpBillings = CStr(OCN) & "~" & TDate & "~" & DR2!CurrNum - DR2!PreNum & "~" & Format(Val(DR2!Total), "0.00") & "~" & Format(find2, "0.00") & "~" & Format(Val(DR2!Total) + find2, "0.00")
+                    OpBillings = CStr(OCN) & "~" & TDate & "~" & DR2!CurrNum - DR2!PreNum & "~" & Format(Val(DR2!Total), "0.00") & "~" & Format(BillFine, "0.00") & "~" & Format(Val(DR2!Total) + BillFine, "0.00")
                     HasBill = True
                 Else
-                    OpBillings = OpBillings & vbCrLf & CStr(OCN) & "~" & TDate & "~" & DR2!CurrNum - DR2!PreNum & "~" & Format(Val(DR2!Total), "0.00") & "~" & Format(find2, "0.00") & "~" & Format(Val(DR2!Total) + find2, "0.00")
+                    OpBillings = OpBillings & vbCrLf & CStr(OCN) & "~" & TDate & "~" & DR2!CurrNum - DR2!PreNum & "~" & Format(Val(DR2!Total), "0.00") & "~" & Format(BillFine, "0.00") & "~" & Format(Val(DR2!Total) + BillFine, "0.00")
                 End If
                 ' The payable amount adds each bill's amount and its fine, including negative
                 ' discounts.
-                DblPayable = DblPayable + Val(DR2!Total) + find2
+                DblPayable = DblPayable + Val(DR2!Total) + BillFine
             Next
             ' The fines are already worked out, and RadvDue and RTotal1 already changed, before
             ' this limit is checked. Callers get a message instead of the bill list here.
