@@ -183,7 +183,7 @@ Public Class Dao
     End Function
 
 
-    Public Function FilterStringKeepComma(strVal As String) As [String]
+    Public Function FilterStringKeepComma(strVal As String) As String
         Dim strNew As String = strVal
         If Not String.IsNullOrEmpty(strNew) Then
             strNew = strNew.Replace(";", "")
@@ -286,16 +286,16 @@ Public Class Dao
             strCallID += "," & dr("ServiceCallID").ToString()
         Next
         Dim sql As String = "SELECT DISTINCT ServiceCallID, ServiceDesc FROM ServiceCallServiceTypes WHERE ServiceCallID IN (" & strCallID & ")"
-        Dim dtSevice As DataTable = ExecuteDataTable(sql)
+        Dim dtService As DataTable = ExecuteDataTable(sql)
 
         For Each dr As DataRow In dt.Rows
-            dr(colName) = GetDescription(dtSevice, dr("ServiceCallID").ToString())
+            dr(colName) = GetDescription(dtService, dr("ServiceCallID").ToString())
         Next
-        dtSevice = Nothing
+        dtService = Nothing
     End Sub
 
     Private Function GetDescription(ByRef dt As DataTable, ServiceCallID As String) As String
-        Dim dr As DataRow() = dt.[Select]("ServiceCallID=" & ServiceCallID)
+        Dim dr As DataRow() = dt.Select("ServiceCallID=" & ServiceCallID)
         Dim strDesc = ""
         For Each row As DataRow In dr
             strDesc = strDesc & If(strDesc <> "", ", ", "") & row("ServiceDesc").ToString()

@@ -7,8 +7,7 @@ Public Class NextDAO
     Sub New()
         Try
 
-            Dim dao As New Dao
-            Init(("Parewa_sms").ToString)
+            Init("Parewa_sms")
 
         Catch ex As Exception
             Throw
@@ -55,7 +54,7 @@ Public Class NextDAO
 
     ' Get the sql connection string
     Public Shared Function GetConnectionString(ByVal StrDB As String) As String
-        Dim strCon As String = "Provider=SQLOLEDB.1;Persist Security Info=False;User ID=sa;pwd=" & My.Settings.Password & ";Initial Catalog=" & StrDB.ToString & ";Data Source=" & My.Settings.ServerAddress
+        Dim strCon As String = "Provider=SQLOLEDB.1;Persist Security Info=False;User ID=sa;pwd=" & My.Settings.Password & ";Initial Catalog=" & StrDB & ";Data Source=" & My.Settings.ServerAddress
         Return strCon
     End Function
 
